@@ -71,7 +71,7 @@ Public Class Form1
 
         cn.Open()
 
-        Dim reader As XmlTextReader = CType(cmd.ExecuteXmlReader(), XmlTextReader)
+        Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
 
         ' The reader streams from the open connection, so it must be fully consumed before the
         ' reader and connection are closed.
@@ -85,7 +85,7 @@ Public Class Form1
     '***************************************************************
     '*    ProcessXmlData
     '***************************************************************
-    Public Sub ProcessXmlData(ByVal reader As XmlTextReader, ByVal bUseGenericMode As Boolean)
+    Public Sub ProcessXmlData(ByVal reader As XmlReader, ByVal bUseGenericMode As Boolean)
 
         dataTree.Nodes.Clear()
         dataTree.BeginUpdate()
@@ -93,14 +93,16 @@ Public Class Form1
         '
         '   - Read all nodes in xml tree
         '   - node level is the key of the parent node table
+        '   - an element that ReadString stopped on is handled without reading past it
         '
-        While reader.Read()
+        Dim level As Integer
+        While (reader.NodeType = XmlNodeType.Element AndAlso reader.Depth > level) OrElse reader.Read()
             If reader.NodeType = XmlNodeType.Element Then
 
                 '*
                 '*    Node level
                 '*
-                Dim level As Integer = reader.Depth
+                level = reader.Depth
 
                 '*
                 '*    Detect parent node if any at level above
@@ -146,7 +148,7 @@ Public Class Form1
     '*      b) child node should display node name and text, plus attribute list : generic mode
     '*
     '***************************************************************
-    Public Function PrepareOtherDataDisplayText(ByVal reader As XmlTextReader, ByVal bUseGenericMode As Boolean) As String
+    Public Function PrepareOtherDataDisplayText(ByVal reader As XmlReader, ByVal bUseGenericMode As Boolean) As String
 
         Dim Message As String = ""
 
@@ -157,8 +159,8 @@ Public Class Form1
             '*
             Dim attribList As String = GetAttributeList(reader)
             ' reader.Name is evaluated before ReadString, which moves the reader to the end
-            ' tag. The attribute list is built first because it has to be read while the
-            ' reader is still on the element.
+            ' tag, or to the start tag of the element's first child. The attribute list is
+            ' built first because it has to be read while the reader is still on the element.
             Message = String.Format("<{0} {1}>{2}</{0}>", reader.Name, attribList, reader.ReadString())
 
         Else
@@ -218,7 +220,7 @@ Public Class Form1
     '*      a) parent node should display EmployeeID [Employee Last,First Name] : regular mode
     '*      b) parent node should display node name and text, plus attribute list : generic mode
     '***************************************************************
-    Public Function PrepareEmployeeDisplayText(ByVal reader As XmlTextReader, ByVal bUseGenericMode As Boolean) As String
+    Public Function PrepareEmployeeDisplayText(ByVal reader As XmlReader, ByVal bUseGenericMode As Boolean) As String
 
         Dim Message As String = ""
 
@@ -260,7 +262,7 @@ Public Class Form1
     '*      Loop through attribute list adding name/value pairs onto string:
     '*          name1='value1' name2='value2' ...
     '***************************************************************
-    Public Function GetAttributeList(ByVal reader As XmlTextReader) As String
+    Public Function GetAttributeList(ByVal reader As XmlReader) As String
         Dim attribString As String
         Dim attribList As String
 
@@ -294,7 +296,7 @@ Public Class Form1
 
         ' ExecuteXmlReader parses the returned column as XML, so the stored notes must be
         ' markup that can be read as an XML fragment.
-        Dim reader As XmlTextReader = CType(cmd.ExecuteXmlReader(), XmlTextReader)
+        Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
 
         ProcessNotes(reader)
 
@@ -308,7 +310,7 @@ Public Class Form1
     '*    
     '*      Read notes html field and show each of its text parts
     '***************************************************************
-    Public Sub ProcessNotes(ByVal reader As XmlTextReader)
+    Public Sub ProcessNotes(ByVal reader As XmlReader)
         ' Each text node in the notes markup gets its own message box.
         Try
             While reader.Read
