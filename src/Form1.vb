@@ -57,28 +57,31 @@ Public Class Form1
         sQuery.Append("UNION ALL ")
         sQuery.Append("SELECT 3, 1, employeeid, titleofcourtesy + ' ' + lastname + ', ' + firstname,")
         sQuery.Append("birthdate,city,hiredate,title,notes FROM Employees ")
-        ' Sorting by the ID keeps each employee's three rows together.
-        sQuery.Append("ORDER BY [Employee!1!ID] FOR XML EXPLICIT")
+        ' Sorting by the ID keeps each employee's three rows together, and by Tag puts the Tag 1
+        ' row first.
+        sQuery.Append("ORDER BY [Employee!1!ID], Tag FOR XML EXPLICIT")
 
         '*
         '*  Create Transact sql command with Xml reader to fetch data from northwind database
         '* 
-        Dim scn As String = "DATABASE=northwind;SERVER=localhost;UID=sa;"
+        Dim scn As String = ConfigurationManager.ConnectionStrings("northwind").ConnectionString
         Dim sqry As String = sQuery.ToString
         Dim cn As New SqlConnection(scn)
 
         Dim cmd As New SqlCommand(sqry, cn)
 
         cn.Open()
+        Try
+            Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
 
-        Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
+            ' The reader streams from the open connection, so it must be fully consumed before the
+            ' reader and connection are closed.
+            ProcessXmlData(reader, UseGenericMode.Checked)
 
-        ' The reader streams from the open connection, so it must be fully consumed before the
-        ' reader and connection are closed.
-        ProcessXmlData(reader, UseGenericMode.Checked)
-
-        reader.Close()
-        cn.Close()
+            reader.Close()
+        Finally
+            cn.Close()
+        End Try
 
     End Sub 'FillTree
 
@@ -286,22 +289,24 @@ Public Class Form1
         '*
         '*  Create Transact Sql command with Xml reader to access notes column from xmlnet database
         '* 
-        Dim scn As String = "DATABASE=xmlnet;SERVER=localhost;UID=sa;"
+        Dim scn As String = ConfigurationManager.ConnectionStrings("xmlnet").ConnectionString
         Dim sqry As String = "SELECT notes FROM employees"
         Dim cn As New SqlConnection(scn)
 
         Dim cmd As New SqlCommand(sqry, cn)
 
         cn.Open()
+        Try
+            ' ExecuteXmlReader parses the returned column as XML, so the stored notes must be
+            ' markup that can be read as an XML fragment.
+            Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
 
-        ' ExecuteXmlReader parses the returned column as XML, so the stored notes must be
-        ' markup that can be read as an XML fragment.
-        Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
+            ProcessNotes(reader)
 
-        ProcessNotes(reader)
-
-        reader.Close()
-        cn.Close()
+            reader.Close()
+        Finally
+            cn.Close()
+        End Try
 
     End Sub
 
