@@ -72,7 +72,7 @@ Public Class Form1
 
         cn.Open()
         Try
-            Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
+            Dim reader As XmlReader = cmd.ExecuteXmlReader()
 
             ' The reader streams from the open connection, so it must be fully consumed before the
             ' reader and connection are closed.
@@ -299,7 +299,7 @@ Public Class Form1
         Try
             ' ExecuteXmlReader parses the returned column as XML, so the stored notes must be
             ' markup that can be read as an XML fragment.
-            Dim reader As XmlReader = CType(cmd.ExecuteXmlReader(), XmlReader)
+            Dim reader As XmlReader = cmd.ExecuteXmlReader()
 
             ProcessNotes(reader)
 
