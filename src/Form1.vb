@@ -261,12 +261,11 @@ Public Class Form1
     End Function 'PrepareEmployeeDisplayText
 
     '***************************************************************
-    '*    GetattributeList
+    '*    GetAttributeList
     '*      Loop through attribute list adding name/value pairs onto string:
     '*          name1='value1' name2='value2' ...
     '***************************************************************
     Public Function GetAttributeList(ByVal reader As XmlReader) As String
-        Dim attribString As String
         Dim attribList As String
 
         ' Each pair ends with a space, for example "ID='5' Name='x' ". With no attributes,
@@ -277,9 +276,8 @@ Public Class Form1
         ' This puts the reader back on the element, so the caller's reader.Name gives the
         ' element name and not the last attribute's name.
         reader.MoveToElement()
-        attribString = attribList
 
-        Return attribString
+        Return attribList
     End Function
 
     '***************************************************************
