@@ -3,7 +3,6 @@ Imports System.Xml
 Imports System.Text
 
 Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Maps an XML depth to the TreeNode most recently added at that depth. An element at depth
